@@ -72,13 +72,15 @@ Public Class UDBWebTests
         UDBWeb.Execute("CREATE OR REPLACE PROCEDURE p_rows() SELECT 1 AS n UNION ALL SELECT 2")
         UDBWeb.Execute("CREATE OR REPLACE PROCEDURE p_minus() SELECT -100 AS n")
         UDBWeb.Execute("CREATE OR REPLACE PROCEDURE p_echo(IN p_a INT) SELECT p_a AS n")
-        UDBWeb.Execute("CREATE OR REPLACE PROCEDURE p_xoa(IN p_a INT, IN p_b INT) SELECT p_a + p_b AS XoaDuLieu")
+        UDBWeb.Execute("CREATE OR REPLACE PROCEDURE p_xoa(IN p_a INT) SELECT p_a AS XoaDuLieu")
         UDBWeb.Execute("CREATE OR REPLACE PROCEDURE p_sum(IN p_a INT, IN p_b INT) SELECT p_a + p_b AS n")
+        UDBWeb.Execute("CREATE OR REPLACE PROCEDURE p_xoa_sum(IN p_a INT, IN p_b INT) SELECT p_a + p_b AS XoaDuLieu")
         Assert.Equal(2, UDBWeb.SelectTableSP("p_rows").Rows.Count)
         Assert.Equal(0, UDBWeb.SelectTableSP("p_minus").Rows.Count)
         Assert.Equal("-100", UDBWeb.SelectTableSP("p_echo", New SqlParameter("@p_a", -100)).Rows(0)("n").ToString())
+        Assert.Equal(0, UDBWeb.SelectTableSP("p_xoa", New SqlParameter("@p_a", 1)).Rows.Count)
         Dim pair = {New SqlParameter("@p_a", 1), New SqlParameter("@p_b", 2)}
         Assert.Equal("3", UDBWeb.SelectTableSP("p_sum", pair).Rows(0)("n").ToString())
-        Assert.Equal(0, UDBWeb.SelectTableSP("p_xoa", pair).Rows.Count)
+        Assert.Equal(0, UDBWeb.SelectTableSP("p_xoa_sum", pair).Rows.Count)
     End Sub
 End Class
