@@ -459,11 +459,31 @@ Friend Class UDBWeb
         End Try
     End Function
     Public Shared Sub BeginTransaction()
+        If PostTransaction("BeginTransaction") Then bTransaction = True
     End Sub
     Public Shared Sub Commit()
+        If PostTransaction("Commit") Then bTransaction = False
     End Sub
     Public Shared Sub RollBack()
+        If PostTransaction("RollBack") Then bTransaction = False
     End Sub
+    Private Shared Function PostTransaction(ByVal name As String) As Boolean
+        'Gửi BeginTransaction, Commit hoặc RollBack kèm token; True khi API nhận
+        Dim _client As New System.Net.WebClient
+        Dim postUrl As New Uri(URL_API + "/UDBW/" + name)
+        Dim _sc As New EvreNiaData
+        Try
+            _client.Headers("content-type") = "application/json"
+            _client.Headers.Add("Authorization", token)
+            _sc.code_security = "<code-security>"
+            Dim data() As Byte = System.Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(_sc, Newtonsoft.Json.Formatting.Indented))
+            _client.UploadData(postUrl, "post", data)
+            Return True
+        Catch ex As Exception
+            MsgBox(ex.Message)
+        End Try
+        Return False
+    End Function
     Public Shared ReadOnly Property InTransaction() As Boolean
         Get
             Return bTransaction

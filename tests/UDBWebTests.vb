@@ -83,4 +83,21 @@ Public Class UDBWebTests
         Assert.Equal("3", UDBWeb.SelectTableSP("p_sum", pair).Rows(0)("n").ToString())
         Assert.Equal(0, UDBWeb.SelectTableSP("p_xoa_sum", pair).Rows.Count)
     End Sub
+
+    <Fact>
+    Public Sub RollBackUndoesAndCommitKeepsTheRows()
+        UDBWeb.Execute("DROP TABLE IF EXISTS t_transaction")
+        UDBWeb.Execute("CREATE TABLE t_transaction (n INT)")
+        UDBWeb.BeginTransaction()
+        Assert.True(UDBWeb.InTransaction)
+        UDBWeb.Execute("INSERT INTO t_transaction VALUES (1)")
+        Assert.Equal("1", UDBWeb.ExecuteScalar("SELECT COUNT(*) FROM t_transaction"))
+        UDBWeb.RollBack()
+        Assert.False(UDBWeb.InTransaction)
+        UDBWeb.BeginTransaction()
+        UDBWeb.Execute("INSERT INTO t_transaction VALUES (2)")
+        UDBWeb.Commit()
+        Assert.False(UDBWeb.InTransaction)
+        Assert.Equal("2", UDBWeb.ExecuteScalar("SELECT GROUP_CONCAT(n) FROM t_transaction"))
+    End Sub
 End Class
