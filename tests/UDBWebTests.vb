@@ -10,7 +10,6 @@ Public Class UDBWebTests
 
     <Fact>
     Public Sub ConnectedSignsInAndIsFalseWhereNothingListens()
-        UDBWeb.SetConnectionString(Url)
         Assert.True(UDBWeb.Connected())
         Assert.Equal("1", UDBWeb.ExecuteScalar("SELECT 1"))
         UDBWeb.SetConnectionString("http://127.0.0.1:9/")
