@@ -12,7 +12,7 @@ Friend Class UDBWeb
     Private Shared connOra As OracleConnection
     Private Shared transOra As OracleTransaction
     Private Shared cmdOra As OracleCommand
-    Private Shared URL_API As String = "http://api.school-data.example/"
+    Private Shared URL_API As String = "https://api.school-data.example/"
     Private Shared token As String = ""
     'End Variable
     Private Shared bTransaction As Boolean = False
@@ -229,6 +229,7 @@ Friend Class UDBWeb
             _sc.strSQL = strSQL
             Dim data() As Byte = System.Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(_sc, Newtonsoft.Json.Formatting.Indented))
             Dim exResp() As Byte = _client.UploadData(postUrl, "post", data)
+            _client.Encoding = Encoding.UTF8
             Return _client.Encoding.GetString(exResp)
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -249,6 +250,7 @@ Friend Class UDBWeb
             _sc.param = _p
             Dim data() As Byte = System.Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(_sc, Newtonsoft.Json.Formatting.Indented))
             Dim exResp() As Byte = _client.UploadData(postUrl, "post", data)
+            _client.Encoding = Encoding.UTF8
             Return _client.Encoding.GetString(exResp)
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -272,6 +274,7 @@ Friend Class UDBWeb
             _sc.paramlist = pl
             Dim data() As Byte = System.Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(_sc, Newtonsoft.Json.Formatting.Indented))
             Dim exResp() As Byte = _client.UploadData(postUrl, "post", data)
+            _client.Encoding = Encoding.UTF8
             Return _client.Encoding.GetString(exResp)
         Catch ex As Exception
             MsgBox(ex.Message)

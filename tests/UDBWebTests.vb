@@ -42,7 +42,7 @@ Public Class UDBWebTests
     <Fact>
     Public Sub ExecuteScalarAnswersTheValueAsText()
         Assert.Equal("3", UDBWeb.ExecuteScalar("SELECT 1 + 2"))
-        Assert.Equal("x", UDBWeb.ExecuteScalar("SELECT @v", New SqlParameter("@v", "x")))
+        Assert.Equal("Bình", UDBWeb.ExecuteScalar("SELECT @v", New SqlParameter("@v", "Bình")))
         Assert.Equal("xy", UDBWeb.ExecuteScalar("SELECT CONCAT(@a, @b)", {New SqlParameter("@a", "x"), New SqlParameter("@b", "y")}))
     End Sub
 
