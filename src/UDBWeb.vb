@@ -95,7 +95,6 @@ Friend Class UDBWeb
         Dim _client As New System.Net.WebClient
         Dim postUrl As New Uri(URL_API + "/UDBW/Execute")
         Dim _sc As New EvreNiaData
-        Dim _p As New Dictionary(Of String, Object)
         Dim pl As New Dictionary(Of String, Object)
         For i As Integer = 0 To param.Length - 1
             pl.Add(param(i).ParameterName, param(i).Value)
@@ -261,7 +260,6 @@ Friend Class UDBWeb
         Dim _client As New System.Net.WebClient
         Dim postUrl As New Uri(URL_API + "/UDBW/ExecuteScalar")
         Dim _sc As New EvreNiaData
-        Dim _p As New Dictionary(Of String, Object)
         Dim pl As New Dictionary(Of String, Object)
         For i As Integer = 0 To param.Length - 1
             pl.Add(param(i).ParameterName, param(i).Value)
@@ -339,7 +337,6 @@ Friend Class UDBWeb
         Dim _client As New System.Net.WebClient
         Dim postUrl As New Uri(URL_API + "/UDBW/ExecuteSP")
         Dim _sc As New EvreNiaData()
-        Dim _p As New Dictionary(Of String, Object)
         Dim pl As New Dictionary(Of String, Object)
         For i As Integer = 0 To param.Length - 1
             pl.Add(param(i).ParameterName, param(i).Value)
@@ -429,7 +426,6 @@ Friend Class UDBWeb
         Dim _client As New System.Net.WebClient
         Dim postUrl As New Uri(URL_API + "/UDBW/SelectTableSP")
         Dim _sc As New EvreNiaData()
-        Dim _p As New Dictionary(Of String, Object)
         Dim pl As New Dictionary(Of String, Object)
         For i As Integer = 0 To param.Length - 1
             pl.Add(param(i).ParameterName, param(i).Value)
