@@ -126,11 +126,10 @@ Friend Class UDBWeb
             Dim exResp() As Byte = _client.UploadData(postUrl, "post", data)
             _client.Encoding = Encoding.UTF8
             Dim jsonResp As String = _client.Encoding.GetString(exResp)
-            Dim tb As New DataTable
             Dim DataSql = JsonConvert.DeserializeObject(Of String)(jsonResp)
             Dim settings As New JsonSerializerSettings
             settings.NullValueHandling = NullValueHandling.Ignore
-            tb = JsonConvert.DeserializeObject(Of DataTable)(DataSql, settings)
+            Dim tb As DataTable = JsonConvert.DeserializeObject(Of DataTable)(DataSql, settings)
 
             'neu Table tb co 1 row và row do la -100 thì không query table này
             If tb.Rows.Count = 1 Then
@@ -161,11 +160,10 @@ Friend Class UDBWeb
             Dim exResp() As Byte = _client.UploadData(postUrl, "post", data)
             _client.Encoding = Encoding.UTF8
             Dim jsonResp As String = _client.Encoding.GetString(exResp)
-            Dim tb As New DataTable
             Dim DataSql = JsonConvert.DeserializeObject(Of String)(jsonResp)
             Dim settings As New JsonSerializerSettings
             settings.NullValueHandling = NullValueHandling.Ignore
-            tb = JsonConvert.DeserializeObject(Of DataTable)(DataSql, settings)
+            Dim tb As DataTable = JsonConvert.DeserializeObject(Of DataTable)(DataSql, settings)
 
             'neu Table tb co 1 row và row do la -100 thì không query table này
             If tb.Rows.Count = 1 Then
@@ -198,11 +196,10 @@ Friend Class UDBWeb
             Dim exResp() As Byte = _client.UploadData(postUrl, "post", data)
             _client.Encoding = Encoding.UTF8
             Dim jsonResp As String = _client.Encoding.GetString(exResp)
-            Dim tb As New DataTable
             Dim DataSql = JsonConvert.DeserializeObject(Of String)(jsonResp)
             Dim settings As New JsonSerializerSettings
             settings.NullValueHandling = NullValueHandling.Ignore
-            tb = JsonConvert.DeserializeObject(Of DataTable)(DataSql, settings)
+            Dim tb As DataTable = JsonConvert.DeserializeObject(Of DataTable)(DataSql, settings)
 
             'neu Table tb co 1 row và row do la -100 thì không query table này
             If tb.Rows.Count = 1 Then
@@ -368,13 +365,12 @@ Friend Class UDBWeb
             Dim exResp() As Byte = _client.UploadData(postUrl, "post", data)
             _client.Encoding = Encoding.UTF8
             Dim jsonResp As String = _client.Encoding.GetString(exResp)
-            Dim tb As New DataTable
             Dim settings As New JsonSerializerSettings
             settings.NullValueHandling = NullValueHandling.Ignore
             settings.MissingMemberHandling = MissingMemberHandling.Ignore
             settings.DefaultValueHandling = DefaultValueHandling.Ignore
             Dim DataSql = JsonConvert.DeserializeObject(Of String)(jsonResp, settings)
-            tb = JsonConvert.DeserializeObject(Of DataTable)(DataSql, settings)
+            Dim tb As DataTable = JsonConvert.DeserializeObject(Of DataTable)(DataSql, settings)
             'neu Table tb co 1 row và row do la -100 thì không query table này
             If tb.Rows.Count = 1 Then
                 If tb.Rows(0).Item(0).ToString = "-100" Then
@@ -404,13 +400,12 @@ Friend Class UDBWeb
             Dim exResp() As Byte = _client.UploadData(postUrl, "post", data)
             _client.Encoding = Encoding.UTF8
             Dim jsonResp As String = _client.Encoding.GetString(exResp)
-            Dim tb As New DataTable
             Dim settings As New JsonSerializerSettings
             settings.NullValueHandling = NullValueHandling.Ignore
             settings.MissingMemberHandling = MissingMemberHandling.Ignore
             settings.DefaultValueHandling = DefaultValueHandling.Ignore
             Dim DataSql = JsonConvert.DeserializeObject(Of String)(jsonResp, settings)
-            tb = JsonConvert.DeserializeObject(Of DataTable)(DataSql, settings)
+            Dim tb As DataTable = JsonConvert.DeserializeObject(Of DataTable)(DataSql, settings)
             'neu Table tb co 1 row và row do la xoadulieu thì khong query - Có thể do Json tự convert dữ liệu sai kiểu
             If tb.Rows.Count = 1 AndAlso tb.Columns.Contains("XoaDuLieu") Then
                 tb.Rows(0).Delete()
@@ -445,8 +440,7 @@ Friend Class UDBWeb
             settings.MissingMemberHandling = MissingMemberHandling.Ignore
             settings.DefaultValueHandling = DefaultValueHandling.Ignore
             Dim DataSql = JsonConvert.DeserializeObject(Of String)(jsonResp, settings)
-            Dim tb As New DataTable
-            tb = JsonConvert.DeserializeObject(Of DataTable)(DataSql, settings)
+            Dim tb As DataTable = JsonConvert.DeserializeObject(Of DataTable)(DataSql, settings)
             'neu Table tb co 1 row và row do la xoadulieu thì khong query - Có thể do Json tự convert dữ liệu sai kiểu
             If tb.Rows.Count = 1 AndAlso tb.Columns.Contains("XoaDuLieu") Then
                 tb.Rows(0).Delete()
